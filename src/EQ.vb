@@ -76,6 +76,16 @@ Partial Public Class EQ
         Dispose()
     End Sub
 
+    Protected Overridable Sub Dispose(ByVal disposing As Boolean)
+        If Not disposed Then
+            If disposing Then
+                If Not buffer Is Nothing Then buffer.Dispose()
+                If Not applicationDevice Is Nothing Then applicationDevice.Dispose()
+            End If
+            disposed = True
+        End If
+    End Sub
+
     Public Function Initialize() As Boolean Implements IComInterface.Initialize
         On Error GoTo Err_Initialize
         Dim ctr As Object
@@ -118,6 +128,37 @@ Err_Initialize:
 #End Region
 
 #Region "Capture Control (Start, Stop)"
+
+    Public Sub StartCapture(ByVal device As Integer) Implements IComInterface.StartCapture
+        On Error GoTo Err_StartCapture
+
+        Debug.Print("EQGadget.dll: StartCapture called")
+
+        ' FFT and PowerSpectrum assume 16-bit mono samples at 44,100 Hz.
+        wf = New WaveFormat()
+        wf.FormatTag = WaveFormatTag.Pcm
+        wf.Channels = 1
+        wf.BitsPerSample = 16
+        wf.SamplesPerSecond = 44100
+        wf.BlockAlign = wf.Channels * wf.BitsPerSample / 8
+        wf.AverageBytesPerSecond = wf.SamplesPerSecond * wf.BlockAlign
+
+        ' The ring holds exactly SAMPLES samples, so reading SAMPLES values from the capture
+        ' position gives the latest ones, oldest first.
+        desc = New CaptureBufferDescription()
+        desc.Format = wf
+        desc.BufferBytes = SAMPLES * wf.BlockAlign
+
+        applicationDevice = New Capture(iDeviceGuids(device))
+        buffer = New CaptureBuffer(desc, applicationDevice)
+        buffer.Start(True)
+
+        Debug.Print("EQGadget.dll: StartCapture successful")
+
+Err_StartCapture:
+
+
+    End Sub
 
     Public Sub StopCapture() Implements IComInterface.StopCapture
         On Error GoTo Err_StopCapture
