@@ -105,7 +105,7 @@ Partial Public Class EQ
             ReDim iDeviceGuids(ctr)
             ctr2 = 0
             For Each device In DSDevice
-                sDeviceNames(ctr2) = device.description()
+                sDeviceNames(ctr2) = device.Description
                 iDeviceGuids(ctr2) = device.DriverGuid
                 ctr2 = ctr2 + 1
             Next
